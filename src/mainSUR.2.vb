@@ -131,7 +131,6 @@ Partial Public Class mainSUR
 
     Private Sub ConSyncButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ConSyncButton.Click
         Dim MBoxOutput As Integer = 0
-        Dim PCDate As String = ""
 
         'Check if already connected
         If SURstatus = "Connected" Then
@@ -143,39 +142,7 @@ Partial Public Class mainSUR
                 Me.Cursor = Cursors.WaitCursor
                 ResetAndRefresh()
 
-                'Set SUR Time
-                If connectForm.CB1.Checked Then
-                    Dim YearStr, MonthStr, DayStr, HourStr, MinutesStr, SecondsStr As String
-
-                    ' The recorder clock is set from UTC, not from the PC's local time.
-                    PCdatetime = DateTime.UtcNow
-
-                    ' Str puts a leading space before positive numbers, and LTrim removes it
-                    ' before the length test.
-                    YearStr = LTrim(Str(PCdatetime.Year))
-                    ' Keeps the last two digits of the four-digit year, from the third character
-                    ' onward.
-                    YearStr = Mid(YearStr, 3)
-                    MonthStr = LTrim(Str(PCdatetime.Month))
-                    If Len(MonthStr) = 1 Then MonthStr = "0" + MonthStr
-                    DayStr = LTrim(PCdatetime.Day)
-                    If Len(DayStr) = 1 Then DayStr = "0" + DayStr
-                    HourStr = LTrim(Str(PCdatetime.Hour))
-                    If Len(HourStr) = 1 Then HourStr = "0" + HourStr
-                    MinutesStr = LTrim(Str(PCdatetime.Minute))
-                    If Len(MinutesStr) = 1 Then MinutesStr = "0" + MinutesStr
-                    SecondsStr = LTrim(Str(PCdatetime.Second))
-                    If Len(SecondsStr) = 1 Then SecondsStr = "0" + SecondsStr
-
-                    ' Each field is two digits, in the order hour, minute, second, month, day,
-                    ' year, twelve characters in all.
-                    PCDate = HourStr + MinutesStr + SecondsStr + MonthStr + DayStr + YearStr
-
-                    Me.Cursor = Cursors.WaitCursor
-                    WriteTime(HourStr, MinutesStr, SecondsStr, MonthStr, DayStr, YearStr)
-                    Me.Cursor = Cursors.Default
-
-                End If
+                SyncSURtime()
                 Me.Cursor = Cursors.Default
 
             ElseIf MBoxOutput = vbYes Then
@@ -188,6 +155,69 @@ Partial Public Class mainSUR
         Me.Cursor = Cursors.Default
         Me.Refresh()
 
+    End Sub
+
+    ''' <summary>
+    ''' Sets the SUR clock from UTC when CB1 on the connect form is checked
+    ''' </summary>
+    Private Sub SyncSURtime()
+        Dim PCDate As String = ""
+
+        'Set SUR Time
+        If connectForm.CB1.Checked Then
+            Dim YearStr, MonthStr, DayStr, HourStr, MinutesStr, SecondsStr As String
+
+            ' The recorder clock is set from UTC, not from the PC's local time.
+            PCdatetime = DateTime.UtcNow
+
+            ' Str puts a leading space before positive numbers, and LTrim removes it
+            ' before the length test.
+            YearStr = LTrim(Str(PCdatetime.Year))
+            ' Keeps the last two digits of the four-digit year, from the third character
+            ' onward.
+            YearStr = Mid(YearStr, 3)
+            MonthStr = LTrim(Str(PCdatetime.Month))
+            If Len(MonthStr) = 1 Then MonthStr = "0" + MonthStr
+            DayStr = LTrim(PCdatetime.Day)
+            If Len(DayStr) = 1 Then DayStr = "0" + DayStr
+            HourStr = LTrim(Str(PCdatetime.Hour))
+            If Len(HourStr) = 1 Then HourStr = "0" + HourStr
+            MinutesStr = LTrim(Str(PCdatetime.Minute))
+            If Len(MinutesStr) = 1 Then MinutesStr = "0" + MinutesStr
+            SecondsStr = LTrim(Str(PCdatetime.Second))
+            If Len(SecondsStr) = 1 Then SecondsStr = "0" + SecondsStr
+
+            ' Each field is two digits, in the order hour, minute, second, month, day,
+            ' year, twelve characters in all.
+            PCDate = HourStr + MinutesStr + SecondsStr + MonthStr + DayStr + YearStr
+
+            Me.Cursor = Cursors.WaitCursor
+            WriteTime(HourStr, MinutesStr, SecondsStr, MonthStr, DayStr, YearStr)
+            Me.Cursor = Cursors.Default
+
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Asks for the port, opens it, reads the SUR into the form and syncs its clock
+    ''' </summary>
+    Private Sub ConnectSync()
+        If connectForm.ShowDialog() <> DialogResult.OK Then Exit Sub
+        Try
+            If serialPort.IsOpen Then serialPort.Close()
+            ' The port's defaults are the SUR's line: 9600 baud, 8N1, no handshake.
+            serialPort.PortName = connectForm.PortComboBox.Text
+            serialPort.ReadTimeout = ESCdelay
+            serialPort.Open()
+        Catch ex As Exception
+            MsgBox(ex.Message)
+            SURstatus = "Error"
+            Exit Sub
+        End Try
+        Me.Cursor = Cursors.WaitCursor
+        ResetAndRefresh()
+        SyncSURtime()
+        Me.Cursor = Cursors.Default
     End Sub
 
     Private Sub PIMINLabel_Click(sender As Object, e As EventArgs) Handles PIMINLabel.Click

@@ -77,6 +77,84 @@ Partial Public Class mainSUR
     End Sub
 
     ''' <summary>
+    ''' Reads the next reply line that is not empty, without CR/LF; none in time sets SURstatus to
+    ''' "Error" and gives ""
+    ''' </summary>
+    Private Function ReadReply() As String
+        Dim reply As String = ""
+        Try
+            Do While reply = ""
+                reply = Replace(serialPort.ReadLine, vbCr, "")
+            Loop
+        Catch
+            SURstatus = "Error"
+        End Try
+        Return reply
+    End Function
+
+    ''' <summary>
+    ''' Writes one EEPROM byte; address and data are two hex characters each
+    ''' </summary>
+    Private Sub WriteEE(ByVal address As String, ByVal data As String)
+        SURcommand("w" & address & data)
+        ReadReply()
+    End Sub
+
+    ''' <summary>
+    ''' Reads one EEPROM byte; the reply is "AA=DD", the byte as two hex characters at 4
+    ''' </summary>
+    Private Function ReadEE(ByVal address As String) As String
+        SURcommand("r" & address)
+        Return ReadReply()
+    End Function
+
+    ''' <summary>
+    ''' Resets the SUR, shows its status line and reads its EEPROM image into the form
+    ''' </summary>
+    Private Sub ResetAndRefresh()
+        Dim status(), row As String
+        Dim i, j As Integer
+
+        Try
+            SURcommand("x")
+            ' The status line is "id,records,time"; a missing or short reply ends in the Catch.
+            status = Split(ReadReply(), ",")
+            SURid = status(0)
+            SURidText.Text = SURid
+            SURrecordsText.Text = status(1)
+            SURtimeText.Text = status(2)
+            ' The image comes as 16 rows "AAAA DD DD ...", byte j of a row at column 6 + 3j.
+            SURcommand("w?")
+            For i = 0 To 15
+                row = ReadReply()
+                For j = 0 To 15
+                    EEimage(i * 16 + j) = Convert.ToInt16(Mid(row, 6 + j * 3, 2), 16)
+                Next j
+            Next i
+            SURversion = EEimage(0)
+            For i = 0 To 4
+                Freq(i) = EEimage(1 + 3 * i)
+                Gain(i) = EEimage(2 + 3 * i)
+                lTime(i) = EEimage(3 + 3 * i)
+                Panel1.Controls("F" & i & "Label").Text = Str(Freq(i))
+                Panel1.Controls("G" & i & "Label").Text = Str(Gain(i))
+                Panel1.Controls("T" & i & "Label").Text = Str(lTime(i))
+            Next i
+            SURchannels = EEimage(EE_CHANNELS)
+            SURflags = EEimage(EE_FLAGS)
+            SURpimin = EEimage(EE_PIMIN)
+            SURpimax = EEimage(EE_PIMAX)
+            gtLabel.Visible = (SURflags And 1) = 1
+            LastChLabel.Text = SURchannels
+            PIMINLabel.Text = SURpimin * 16
+            PIMAXLabel.Text = SURpimax * 16
+            SURstatus = "Connected"
+        Catch
+            SURstatus = "Error"
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Timer handler - used to display incoming serial data on the output line console when in debug mode
     ''' </summary>
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
