@@ -183,7 +183,8 @@ Partial Public Class mainSUR
         Catch ex As Exception
         End Try
 
-        Application.Exit()
+        ' Application.Exit raises FormClosing again; the reason tells that call apart.
+        If e.CloseReason <> CloseReason.ApplicationExitCall Then Application.Exit()
     End Sub
 
     Private Sub MenuItemSetFolder_Click(sender As Object, e As EventArgs) Handles MenuItemSetFolder.Click
