@@ -484,4 +484,65 @@ Partial Public Class mainSUR
 
     End Sub
 
+    Private Sub DownloadStripMenuItem_Click(sender As Object, e As EventArgs) Handles DownloadStripMenuItem.Click
+
+        Dim tem As String
+        Dim FilePath As String
+        Dim Sout As StreamWriter
+        Dim nline As Integer = 0
+        If SURstatus = "Connected" Then
+            If MsgBox("Download data records?", vbYesNoCancel) <> vbYes Then Exit Sub
+
+            'get name
+            Dim SaveFileDialog2 As New SaveFileDialog
+            SaveFileDialog2.Filter = "Text Files (*.txt)|*.txt"
+            SaveFileDialog2.DefaultExt = ".txt"
+            SaveFileDialog2.FileName = "SUR_" & SURid & ".txt"
+            SaveFileDialog2.InitialDirectory = StudyPath
+            If SaveFileDialog2.ShowDialog <> DialogResult.OK Then Exit Sub
+            FilePath = SaveFileDialog2.FileName
+            If FilePath = "" Then Exit Sub
+
+            Try
+                Sout = New StreamWriter(FilePath)           'write all output to file
+            Catch
+                MsgBox("Error creating temporary file")
+                Exit Sub
+            End Try
+            ToolStripStatusSUR.Text = "downloading..."
+            Me.Refresh()
+            Me.Cursor = Cursors.WaitCursor
+            ToolStripProgressBarDownload.Value = 0
+            SURcommand("d")
+            ' Each line gets 1 s; the line "q" or a timeout ends the download.
+            serialPort.ReadTimeout = 1000
+            Try
+                Do
+                    tem = Replace(serialPort.ReadLine, vbCr, "")
+                    If tem = "q" Then Exit Do
+                    If tem <> "" Then
+                        Sout.WriteLine(tem)
+                        nline = nline + 1
+                        ' The bar and the status line move every ten records, as for SR Download.
+                        If nline Mod 10 = 0 Then
+                            ToolStripProgressBarDownload.Value = (ToolStripProgressBarDownload.Value + 1) Mod 100
+                            ToolStripStatusSUR.Text = "downloaded " & Str(nline)
+                            Me.Refresh()
+                        End If
+                    End If
+                Loop
+            Catch ex As TimeoutException
+            End Try
+            Sout.Close()                  'close file
+            Me.Cursor = Cursors.Default
+
+            SURoutputText.Text = "Done"
+            ToolStripProgressBarDownload.Value = 0
+        Else
+            MsgBox("'Connect' miniSUR before proceding")
+        End If
+        ToolStripStatusSUR.Text = SURstatus
+
+    End Sub
+
 End Class

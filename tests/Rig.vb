@@ -60,6 +60,8 @@ Public Class Rig
                     Else
                         r.Form = New miniSURsoft.mainSUR()
                         r.Form.Show()
+                        ' The test's folder is the project folder, as if chosen with Set Project Folder.
+                        r.Form.StudyPath = r.Folder
                         Application.DoEvents()
                         failure = r.Run(body)
                         If Not r.Form.IsDisposed Then r.Form.Close()
@@ -82,7 +84,8 @@ Public Class Rig
             Assert.Empty(Unanswered)
             Assert.Empty(answers)
         Catch ex As Exception
-            Return ex
+            If Unanswered.Count = 0 Then Return ex
+            Return New Exception("windows left unanswered: " & String.Join(" | ", Unanswered), ex)
         End Try
         Return Nothing
     End Function
@@ -108,12 +111,21 @@ Public Class Rig
         Dim window = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Modal AndAlso f.Visible AndAlso f IsNot answered)
         If window Is Nothing Then Exit Sub
         answered = window
-        If answers.Count > 0 Then
-            answers.Dequeue()(window)
-        Else
+        If answers.Count = 0 Then
             Unanswered.Add(TextOf(window))
             window.DialogResult = DialogResult.Cancel
+            Exit Sub
         End If
+        ' The answer runs after this tick, so that a window it opens in turn gets answered too.
+        Dim action = answers.Dequeue()
+        window.BeginInvoke(Sub()
+                               Try
+                                   action(window)
+                               Catch ex As Exception
+                                   Unanswered.Add(TextOf(window) & ": " & ex.Message)
+                                   window.DialogResult = DialogResult.Cancel
+                               End Try
+                           End Sub)
     End Sub
 
     ' What a message box says; other windows by their title.

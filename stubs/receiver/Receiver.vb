@@ -132,8 +132,11 @@ Module Receiver
                     EE(0) = Version
                     Send(ACK)
                 ElseIf hexLines Mod 8 = 0 Then
+                    ' While it writes, what comes in is lost: the host has to wait for XON.
                     Send(XOFF)
                     Thread.Sleep(100)
+                    Do While Incoming.TryTake(c)
+                    Loop
                     Send(XON)
                 Else
                     Send(ACK)
