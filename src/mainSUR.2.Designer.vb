@@ -4,6 +4,7 @@ Partial Class mainSUR
     Friend WithEvents Label2 As System.Windows.Forms.Label
     Friend WithEvents SURoutputText As System.Windows.Forms.Label
     Friend WithEvents DebugOnButton As System.Windows.Forms.Button
+    Friend WithEvents DebugOffButton As System.Windows.Forms.Button
     Friend WithEvents Label5 As System.Windows.Forms.Label
     Friend WithEvents Label25 As System.Windows.Forms.Label
     Friend WithEvents F0Label As System.Windows.Forms.Label

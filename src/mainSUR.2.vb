@@ -63,7 +63,7 @@ Partial Public Class mainSUR
     End Sub
     Private Sub DebugOnButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles DebugOnButton.Click
         'put SUR in debug mode
-        If SURstatus <> "Error" Then
+        If serialPort.IsOpen And SURstatus <> "Error" Then
             ' While SURstatus is "Debug", every handler that tests for "Connected" refuses to
             ' read, write or edit. Memory access therefore needs debug mode switched off first.
             SURstatus = "Debug"
@@ -103,7 +103,11 @@ Partial Public Class mainSUR
         End If
     End Sub
 
-    Private Sub DebugOffButton_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub DebugOffButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles DebugOffButton.Click
+        If Not serialPort.IsOpen Then
+            MsgBox("'Connect' miniSUR before proceding", vbOKOnly)
+            Exit Sub
+        End If
         Try
             'stop spectrum update
             Timer1.Enabled = False

@@ -545,4 +545,46 @@ Partial Public Class mainSUR
 
     End Sub
 
+    Private Sub SUReraseStripMenuItem_Click(sender As Object, e As EventArgs) Handles SUReraseStripMenuItem.Click
+        ConfirmAndReset("Erase all records in miniSUR memory?", "e")
+    End Sub
+
+    Private Sub RestoreFactoryDefaultsToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles RestoreFactoryDefaultsToolStripMenuItem.Click
+        ConfirmAndReset("Restore miniSUR factory defaults?", "f")
+    End Sub
+
+    ''' <summary>
+    ''' After the user confirms, sends the command to the SUR, then resets it and refreshes the form
+    ''' </summary>
+    Private Sub ConfirmAndReset(ByVal question As String, ByVal command As String)
+        If SURstatus = "Connected" Then
+            If MsgBox(question, vbYesNo) = vbYes Then
+                Me.Cursor = Cursors.WaitCursor
+                SURcommand(command)
+                ResetAndRefresh()
+                Me.Cursor = Cursors.Default
+            End If
+        Else
+            MsgBox("'Connect' miniSUR before proceding")
+        End If
+        ToolStripStatusSUR.Text = SURstatus
+        Me.Refresh()
+    End Sub
+
+    Private Sub AboutToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles AboutToolStripMenuItem.Click
+        MsgBox(Application.ProductName & " version " & Application.ProductVersion, vbOKOnly, "About")
+    End Sub
+
+    Private Sub LaunchHelpToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles LaunchHelpToolStripMenuItem.Click
+        MsgBox("Connect/Sync connects to the miniSUR on the port you choose and reads its settings." & vbCrLf &
+               "Click a value of the channel map, PIMIN, PIMAX or the last channel to change it." & vbCrLf &
+               "Debug On shows what the miniSUR hears as it comes; Debug Off stops it." & vbCrLf &
+               "File dialogs open in the project folder: File > Set Project Folder.", vbOKOnly, "Help")
+    End Sub
+
+    Private Sub ExitToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ExitToolStripMenuItem.Click
+        ' mainSUR_FormClosing closes the port and ends the program.
+        Me.Close()
+    End Sub
+
 End Class

@@ -11,6 +11,7 @@ Partial Class mainSUR
         Me.Label2 = New System.Windows.Forms.Label()
         Me.SURoutputText = New System.Windows.Forms.Label()
         Me.DebugOnButton = New System.Windows.Forms.Button()
+        Me.DebugOffButton = New System.Windows.Forms.Button()
         Me.Label5 = New System.Windows.Forms.Label()
         Me.Label25 = New System.Windows.Forms.Label()
         Me.F0Label = New System.Windows.Forms.Label()
@@ -133,6 +134,15 @@ Partial Class mainSUR
         Me.DebugOnButton.TabIndex = 167
         Me.DebugOnButton.Text = "Debug On"
         Me.DebugOnButton.UseVisualStyleBackColor = True
+        '
+        'DebugOffButton
+        '
+        Me.DebugOffButton.Location = New System.Drawing.Point(342, 250)
+        Me.DebugOffButton.Name = "DebugOffButton"
+        Me.DebugOffButton.Size = New System.Drawing.Size(83, 27)
+        Me.DebugOffButton.TabIndex = 170
+        Me.DebugOffButton.Text = "Debug Off"
+        Me.DebugOffButton.UseVisualStyleBackColor = True
         '
         'Label5
         '
@@ -887,6 +897,7 @@ Partial Class mainSUR
         Me.ClientSize = New System.Drawing.Size(559, 436)
         Me.Controls.Add(Me.gtLabel)
         Me.Controls.Add(Me.DebugOnButton)
+        Me.Controls.Add(Me.DebugOffButton)
         Me.Controls.Add(Me.PictureBox1)
         Me.Controls.Add(Me.ReadWritePanel)
         Me.Controls.Add(Me.ConSyncButton)

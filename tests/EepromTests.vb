@@ -51,9 +51,11 @@ Public Class EepromTests
     <Fact>
     Public Sub EveryJobBeforeConnectingAsksToConnectFirst()
         Rig.Test(Sub(r)
-                     Dim jobs = {"ReadButton", "WriteButton", "F0Label", "G0Label", "T0Label", "LastChLabel", "PIMINLabel", "PIMAXLabel"}
+                     Dim jobs = {"ReadButton", "WriteButton", "F0Label", "G0Label", "T0Label", "LastChLabel", "PIMINLabel", "PIMAXLabel",
+                                 "DebugOnButton", "DebugOffButton"}
                      Dim menus = {"SaveToolStripMenuItem", "OpenToolStripMenuItem", "SetSURTimeToolStripMenuItem", "ZuluToolStripMenuItem",
-                                  "SRdownloadStripMenuItem", "ReProgramSURToolStripMenuItem"}
+                                  "SRdownloadStripMenuItem", "DownloadStripMenuItem", "SUReraseStripMenuItem",
+                                  "RestoreFactoryDefaultsToolStripMenuItem", "ReProgramSURToolStripMenuItem"}
                      For Each name In jobs
                          r.AnswerMessage()
                          r.Click(name)
