@@ -315,6 +315,7 @@ Partial Public Class mainSUR
                 RAMarray4 = LineInput(1)
                 FileClose(1)
             Catch Exs As Exception
+                FileClose(1)
                 MessageBox.Show(Exs.Message)
                 Exit Sub
             End Try

@@ -41,7 +41,12 @@ Public Class FileTests
                      image(2) = image(2).Replace("0000 61", "0000 62")
                      File.WriteAllLines(Path.Combine(r.Folder, "other.txt"), image)
                      File.WriteAllLines(Path.Combine(r.Folder, "plain.txt"), image.Skip(1))
+                     File.WriteAllLines(Path.Combine(r.Folder, "short.txt"), image.Take(4))
                      r.Ask("w0150")
+                     ' A file that ends too soon is refused, and the next file opens.
+                     r.AnswerFile(Path.Combine(r.Folder, "short.txt"))
+                     r.AnswerMessage()
+                     r.Menu("OpenToolStripMenuItem")
                      r.AnswerFile(Path.Combine(r.Folder, "plain.txt"))
                      r.AnswerMessage()
                      r.Menu("OpenToolStripMenuItem")
@@ -49,7 +54,7 @@ Public Class FileTests
                      r.AnswerMessage("Yes")
                      r.AnswerMessage()
                      r.Menu("OpenToolStripMenuItem")
-                     Assert.Equal({"Invalid EEPROM image file", "Clone from SUR s/n 4711 ?", "Version numbers do not match!"}, r.Messages)
+                     Assert.Equal({"Input past end of file.", "Invalid EEPROM image file", "Clone from SUR s/n 4711 ?", "Version numbers do not match!"}, r.Messages)
                      Assert.Equal({"01=50"}, r.Ask("r01"))
                  End Sub)
     End Sub
