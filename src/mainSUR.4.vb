@@ -311,6 +311,7 @@ Partial Public Class mainSUR
                 SURstatus = "Connected"
                 ResetAndRefresh()
             Catch ex As Exception
+                FileClose(1)
                 MessageBox.Show(ex.Message)
                 SURstatus = "Error"
                 Me.Refresh()

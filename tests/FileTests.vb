@@ -1,4 +1,6 @@
 Imports System.IO
+Imports System.Threading
+Imports System.Windows.Forms
 Imports Xunit
 
 Public Class FileTests
@@ -116,6 +118,31 @@ Public Class FileTests
                                    "Program Complete, wait for LED flash before proceding"}, r.Messages)
                      Assert.Equal({"00=61"}, r.Ask("r00"))
                      Assert.Equal(" 80", r.Text("F0Label"))
+
+                     ' The receiver lost while the lines go out: the error is shown, and once it is
+                     ' back and connected the file is sent again.
+                     Dim unplug As New Thread(Sub()
+                                                  Thread.Sleep(200)
+                                                  r.Unplug()
+                                              End Sub)
+                     r.AnswerInput("YES")
+                     r.AnswerFile(Path.Combine(r.Folder, "fw.hex"))
+                     r.Answer(Sub(f)
+                                  unplug.Start()
+                                  Rig.Find(Of Button)(f, Function(b) b.Text = "OK").PerformClick()
+                              End Sub)
+                     r.AnswerMessage()
+                     r.Menu("ReProgramSURToolStripMenuItem")
+                     unplug.Join()
+                     r.Plug()
+                     r.Connect()
+                     r.AnswerInput("YES")
+                     r.AnswerFile(Path.Combine(r.Folder, "fw.hex"))
+                     r.AnswerMessage()
+                     r.AnswerMessage()
+                     r.Menu("ReProgramSURToolStripMenuItem")
+                     Assert.Equal(6, r.Messages.Count)
+                     Assert.Equal("Program Complete, wait for LED flash before proceding", r.Messages.Last())
                  End Sub)
     End Sub
 

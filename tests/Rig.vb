@@ -22,17 +22,31 @@ Public Class Rig
     Public ReadOnly Messages As New List(Of String)
     Public ReadOnly Unanswered As New List(Of String)
     ReadOnly answers As New Queue(Of Action(Of Form))
-    ReadOnly socat As Process
+    ReadOnly records As Integer
+    Dim socat As Process
     WithEvents Answerer As New System.Windows.Forms.Timer With {.Interval = 100}
 
     Private Sub New(records As Integer)
         Directory.CreateDirectory(Folder)
+        Me.records = records
+        Plug()
+        Answerer.Start()
+    End Sub
+
+    ''' <summary>Plugs a fresh receiver stand-in into Port.</summary>
+    Public Sub Plug()
         socat = Process.Start("socat", "PTY,link=" & Port & ",raw,echo=0 EXEC:""mono " & Root & "/stubs/receiver/bin/Debug/net48/receiver.exe " & records & """")
         For i = 1 To 100
             If File.Exists(Port) Then Exit For
             Thread.Sleep(50)
         Next
-        Answerer.Start()
+    End Sub
+
+    ''' <summary>Pulls the receiver's plug: its end of the line goes away.</summary>
+    Public Sub Unplug()
+        socat.Kill()
+        socat.WaitForExit()
+        File.Delete(Port)
     End Sub
 
     ''' <summary>
