@@ -327,9 +327,9 @@ Partial Public Class mainSUR
             ' Row data starts at column 6 and each byte takes three columns (two hex digits and a
             ' separator), so byte j sits at 6 + 3*j. Byte 0 of the first row is the version.
             param1 = Mid(RAMarray1, 6, 2)
-            ' This is a text comparison. Version 18 matches only the characters "12", exactly as
-            ' Hex writes them.
-            If param1 <> Hex(SURversion) Then 'SUR version check
+            ' This is a text comparison with the version as two hex digits: 18 matches "12", 9
+            ' matches "09".
+            If param1 <> Strings.Right("0" & Hex(SURversion), 2) Then 'SUR version check
                 MsgBox("Version numbers do not match!")
                 Exit Sub
             End If
