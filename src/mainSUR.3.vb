@@ -440,12 +440,13 @@ Partial Public Class mainSUR
                 Next i
                 PrintLine(1, "[END]")
             Catch Ex As Exception
-                ' On a serial error the status becomes "Error", but the file is still closed with
-                ' whatever was written and "Done" is shown.
+                ' On a serial error the status becomes "Error" and the error is shown; the file is
+                ' still closed with whatever was written, and "Done" is not shown.
                 SURstatus = "Error"
+                MessageBox.Show(Ex.Message)
             End Try
             FileClose(1)
-            SURoutputText.Text = "Done"
+            If SURstatus <> "Error" Then SURoutputText.Text = "Done"
         Else
             MsgBox("'Connect' miniSUR before proceding")
         End If

@@ -31,6 +31,8 @@ Partial Public Class mainSUR
                 Thread.Sleep(50)
             Next I
         Catch
+            ' The command did not go out; SURstatus tells the caller.
+            SURstatus = "Error"
         End Try
     End Sub
 
@@ -476,7 +478,7 @@ Partial Public Class mainSUR
             Sout.Close()                  'close file
             Me.Cursor = Cursors.Default
 
-            SURoutputText.Text = "Done"
+            If SURstatus <> "Error" Then SURoutputText.Text = "Done"
             ToolStripProgressBarDownload.Value = 0
         Else
             MsgBox("'Connect' miniSUR before proceding")
@@ -533,11 +535,13 @@ Partial Public Class mainSUR
                     End If
                 Loop
             Catch ex As TimeoutException
+            Catch ex As Exception
+                SURstatus = "Error"
             End Try
             Sout.Close()                  'close file
             Me.Cursor = Cursors.Default
 
-            SURoutputText.Text = "Done"
+            If SURstatus <> "Error" Then SURoutputText.Text = "Done"
             ToolStripProgressBarDownload.Value = 0
         Else
             MsgBox("'Connect' miniSUR before proceding")
