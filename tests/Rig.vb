@@ -44,7 +44,10 @@ Public Class Rig
 
     ''' <summary>Pulls the receiver's plug: its end of the line goes away.</summary>
     Public Sub Unplug()
-        socat.Kill()
+        Try
+            socat.Kill()
+        Catch
+        End Try
         socat.WaitForExit()
         File.Delete(Port)
     End Sub
@@ -110,11 +113,7 @@ Public Class Rig
         For Each window In Application.OpenForms.Cast(Of Form).ToList()
             window.Dispose()
         Next
-        Try
-            socat.Kill()
-        Catch
-        End Try
-        socat.WaitForExit()
+        Unplug()
         Directory.Delete(Folder, True)
     End Sub
 
