@@ -432,8 +432,8 @@ Partial Public Class mainSUR
                 ' never copied. CR and LF are dropped, each LF closes a line, and characters after
                 ' the last LF are not written.
                 For i = 3 To rcount 'this reads the file
-                    If (readbuffer(i - 1) = Chr(10)) = False And (readbuffer(i - 1) = Chr(13)) = False Then instring = instring & readbuffer(i - 1)
-                    If readbuffer(i - 1) = Chr(10) Then
+                    If readbuffer(i - 1) <> vbLf And readbuffer(i - 1) <> vbCr Then instring = instring & readbuffer(i - 1)
+                    If readbuffer(i - 1) = vbLf Then
                         PrintLine(1, instring)
                         instring = ""
                     End If

@@ -272,14 +272,14 @@ Partial Public Class mainSUR
                         Next P
                         ' Reset so the check below only fails after a full XOFF wait.
                         P = 0
-                        If inbyte = 19 Then     'if XOFF seen
-                            ' After XOFF (ASCII 19), waits up to 200 x 10 ms, about 2 s, for XON
-                            ' (ASCII 17); other bytes read meanwhile are dropped.
+                        If inbyte = XOFF Then     'if XOFF seen
+                            ' After XOFF, waits up to 200 x 10 ms, about 2 s, for XON; other bytes
+                            ' read meanwhile are dropped.
                             For P = 1 To 200
                                 Thread.Sleep(10)
                                 If serialPort.BytesToRead <> 0 Then
                                     inbyte = serialPort.ReadByte
-                                    If inbyte = 17 Then
+                                    If inbyte = XON Then
                                         Exit For
                                     End If
                                 End If
