@@ -165,8 +165,6 @@ Partial Public Class mainSUR
     ''' Sets the SUR clock from UTC when CB1 on the connect form is checked
     ''' </summary>
     Private Sub SyncSURtime()
-        Dim PCDate As String = ""
-
         'Set SUR Time
         If connectForm.CB1.Checked Then
             Dim YearStr, MonthStr, DayStr, HourStr, MinutesStr, SecondsStr As String
@@ -193,8 +191,6 @@ Partial Public Class mainSUR
 
             ' Each field is two digits, in the order hour, minute, second, month, day,
             ' year, twelve characters in all.
-            PCDate = HourStr + MinutesStr + SecondsStr + MonthStr + DayStr + YearStr
-
             Me.Cursor = Cursors.WaitCursor
             WriteTime(HourStr, MinutesStr, SecondsStr, MonthStr, DayStr, YearStr)
             Me.Cursor = Cursors.Default

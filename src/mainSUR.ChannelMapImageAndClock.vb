@@ -466,9 +466,7 @@ Partial Public Class mainSUR
     End Sub
 
     Private Sub SetSURTimeToolStripMenuItem_Click(sender As System.Object, e As System.EventArgs) Handles SetSURTimeToolStripMenuItem.Click
-        Dim j As Short
         Dim hr1, min1, sec1, month1, day1, yr1 As String
-        Dim timeNow As String
         If SURstatus = "Connected" Then
             PCdatetime = Date.Now
             yr1 = LTrim(Str(PCdatetime.Year))
@@ -487,14 +485,13 @@ Partial Public Class mainSUR
             If Len(min1) = 1 Then min1 = "0" & min1
             sec1 = LTrim(Str(PCdatetime.Second))
             If Len(sec1) = 1 Then sec1 = "0" & sec1
-            timeNow = hr1 & min1 & sec1 & month1 & day1 & yr1
 
             Me.Cursor = Cursors.WaitCursor
             ' Fields go in hour, minute, second, month, day, year order, each two digits. For
             ' example, 9:05:07 on 3 February gives "09", "05", "07", "02", "03".
             WriteTime(hr1, min1, sec1, month1, day1, yr1)
             Me.Cursor = Cursors.Default
-            j = MsgBox("Time set to " & PCdatetime & ".", MsgBoxStyle.OkOnly, "Set Time")
+            MsgBox("Time set to " & PCdatetime & ".", MsgBoxStyle.OkOnly, "Set Time")
         Else
             MsgBox("'Connect' miniSUR before proceding")
         End If
@@ -502,9 +499,7 @@ Partial Public Class mainSUR
     End Sub
 
     Private Sub ZuluToolStripMenuItem_Click(sender As System.Object, e As System.EventArgs) Handles ZuluToolStripMenuItem.Click
-        Dim j As Short
         Dim hr1, min1, sec1, month1, day1, yr1 As String
-        Dim timeNow As String
 
         If SURstatus = "Connected" Then
             ' Uses universal time instead of local time. The message below shows this value with
@@ -522,12 +517,11 @@ Partial Public Class mainSUR
             If Len(min1) = 1 Then min1 = "0" & min1
             sec1 = LTrim(Str(PCdatetime.Second))
             If Len(sec1) = 1 Then sec1 = "0" & sec1
-            timeNow = hr1 & min1 & sec1 & month1 & day1 & yr1
 
             Me.Cursor = Cursors.WaitCursor
             WriteTime(hr1, min1, sec1, month1, day1, yr1)
             Me.Cursor = Cursors.Default
-            j = MsgBox("Time set to " & PCdatetime & ".", MsgBoxStyle.OkOnly, "Set Time")
+            MsgBox("Time set to " & PCdatetime & ".", MsgBoxStyle.OkOnly, "Set Time")
         Else
             MsgBox("'Connect' miniSUR before proceding")
         End If

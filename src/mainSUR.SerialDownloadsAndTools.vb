@@ -205,19 +205,17 @@ Partial Public Class mainSUR
 
 
         Dim txt As String
-        Dim N As Integer, P As Integer
+        Dim P As Integer
         Dim ln As Integer
         Dim FName As String
         Dim inbyte As Byte
-        Dim condition As String
         Dim Pcount As Integer
 
         If SURstatus = "Connected" Then
             txt = InputBox("Are you Sure? If so, type YES", "About to Re-Program SUR")
             ' Only an exact, upper-case "YES" continues.
             If txt <> "YES" Then
-                Dim i As String
-                i = MsgBox("Re-Program Failed:  You must type 'YES' in capital letters", vbOKOnly)
+                MsgBox("Re-Program Failed:  You must type 'YES' in capital letters", vbOKOnly)
                 Exit Sub
             End If
             ToolStripProgressBarDownload.Value = 0
@@ -248,7 +246,6 @@ Partial Public Class mainSUR
                 SURoutputText.Refresh()
                 MsgBox("Wait for SUR-LED solid on before proceding")
                 Pcount = 0
-                N = 0
                 serialPort.DiscardInBuffer()
                 serialPort.ReadTimeout = 200
                 FileOpen(1, FName, OpenMode.Input)      'open pgm file
@@ -328,24 +325,17 @@ Partial Public Class mainSUR
     Private Sub SRdownloadStripMenuItem_Click(sender As Object, e As EventArgs) Handles SRdownloadStripMenuItem.Click
 
         Dim tem As String = ""
-        Dim TotSig As Integer
-        Dim FName As String
         Dim COMfile As Integer = 1
-        Dim over As Boolean = False
         Dim Sout As StreamWriter
         Dim count As Integer
-        Dim Frec As Integer
         Dim cond As String
         Dim nline As Integer
         Dim carray() As String
-        Dim ovr As Boolean = False
         Dim receiveac As Boolean = False
-        Dim temrec As String
-        Dim FilePath, Cpath As String
+        Dim FilePath As String
         Dim [ctype] As Boolean = False
         Dim doneflag As Boolean
         Dim hdr As String = "Receiver,Rec#,Time,Date,Freq,Type,ID,Telemetry,Gain(4b)"
-        Dim Header As String = ""
         Dim doneact As Boolean = False
         If SURstatus = "Connected" Then
             If MsgBox("Download SR records?", vbYesNoCancel) = vbYes Then
@@ -384,7 +374,6 @@ Partial Public Class mainSUR
             End Try
             ToolStripStatusSUR.Text = "downloading..."
             Me.Refresh()
-            Frec = 0
             count = 0
             nline = 0
             ' SURversion above 96 selects a different COMfile value.
