@@ -276,12 +276,12 @@ Partial Public Class mainSUR
 
     Private Sub OpenToolStripMenuItem_Click(sender As System.Object, e As System.EventArgs) Handles OpenToolStripMenuItem.Click
         Dim j As Integer
-        Dim z, outval, inline, filestr As String
+        Dim question, outval, inline, filestr As String
         Dim param1 As String
-        Dim RAMarray1 As String
-        Dim RAMarray2 As String
-        Dim RAMarray3 As String
-        Dim RAMarray4 As String
+        Dim EErow1 As String
+        Dim EErow2 As String
+        Dim EErow3 As String
+        Dim EErow4 As String
         Dim openEEFileDialog1 As New OpenFileDialog
         Dim result As DialogResult
         Dim filePath As String
@@ -309,10 +309,10 @@ Partial Public Class mainSUR
                 ' Layout: line one "[EEPROM]", line two "[id]", then four rows of bytes. Any later
                 ' line, such as the "[END]" written by Save, is not read.
                 filestr = LineInput(1)
-                RAMarray1 = LineInput(1)
-                RAMarray2 = LineInput(1)
-                RAMarray3 = LineInput(1)
-                RAMarray4 = LineInput(1)
+                EErow1 = LineInput(1)
+                EErow2 = LineInput(1)
+                EErow3 = LineInput(1)
+                EErow4 = LineInput(1)
                 FileClose(1)
             Catch Exs As Exception
                 FileClose(1)
@@ -321,12 +321,12 @@ Partial Public Class mainSUR
             End Try
             ' Line two holds the device id in brackets. Mid drops the first and last character, so
             ' "[123]" is shown as 123.
-            z = "Clone from SUR s/n " & Mid(filestr, 2, Len(filestr) - 2) & " ?"
-            If MsgBox(z, MsgBoxStyle.YesNo, "Clone") = MsgBoxResult.No Then Exit Sub
+            question = "Clone from SUR s/n " & Mid(filestr, 2, Len(filestr) - 2) & " ?"
+            If MsgBox(question, MsgBoxStyle.YesNo, "Clone") = MsgBoxResult.No Then Exit Sub
             SURoutputText.Text = ""
             ' Row data starts at column 6 and each byte takes three columns (two hex digits and a
             ' separator), so byte j sits at 6 + 3*j. Byte 0 of the first row is the version.
-            param1 = Mid(RAMarray1, 6, 2)
+            param1 = Mid(EErow1, 6, 2)
             ' This is a text comparison with the version as two hex digits: 18 matches "12", 9
             ' matches "09".
             If param1 <> Strings.Right("0" & Hex(SURversion), 2) Then 'SUR version check
@@ -337,7 +337,7 @@ Partial Public Class mainSUR
             ' Each address is written and then read back, so the output shows what the device
             ' kept.
             For j = 1 To 15
-                param1 = Mid(RAMarray1, 6 + j * 3, 2)
+                param1 = Mid(EErow1, 6 + j * 3, 2)
                 WriteEE("0" & Hex(j), param1)
                 outval = ReadEE("0" & Hex(j))
                 SURoutputText.Text = SURoutputText.Text & outval & ","
@@ -349,7 +349,7 @@ Partial Public Class mainSUR
             ' The second row writes only 13 addresses, 10 to 1C. The remaining bytes of that row
             ' in the file are not used.
             For j = 0 To 12
-                param1 = Mid(RAMarray2, 6 + j * 3, 2)
+                param1 = Mid(EErow2, 6 + j * 3, 2)
                 WriteEE("1" & Hex(j), param1)
                 outval = ReadEE("1" & Hex(j))
                 SURoutputText.Text = SURoutputText.Text & outval & ","
@@ -357,7 +357,7 @@ Partial Public Class mainSUR
                 Me.Refresh()
             Next j
             For j = 0 To 15
-                param1 = Mid(RAMarray3, 6 + j * 3, 2)
+                param1 = Mid(EErow3, 6 + j * 3, 2)
                 WriteEE("2" & Hex(j), param1)
                 outval = ReadEE("2" & Hex(j))
                 SURoutputText.Text = SURoutputText.Text & outval & ","
@@ -365,7 +365,7 @@ Partial Public Class mainSUR
                 Me.Refresh()
             Next j
             For j = 0 To 15
-                param1 = Mid(RAMarray4, 6 + j * 3, 2)
+                param1 = Mid(EErow4, 6 + j * 3, 2)
                 WriteEE("3" & Hex(j), param1)
                 outval = ReadEE("3" & Hex(j))
                 SURoutputText.Text = SURoutputText.Text & outval
@@ -385,19 +385,19 @@ Partial Public Class mainSUR
         Dim i As Int16
         Dim result As DialogResult
         Dim filePath As String
-        Dim openEEFileDialog1 As New SaveFileDialog
+        Dim saveEEFileDialog1 As New SaveFileDialog
 
         If SURstatus = "Connected" Then
             firsttworecords = 0
-            openEEFileDialog1.Filter = "Text Files (*.txt)|*.txt"
-            openEEFileDialog1.DefaultExt = ".txt"
-            openEEFileDialog1.InitialDirectory = StudyPath
-            openEEFileDialog1.FileName = "SUR_EE_" & SURid & ".txt"
-            result = openEEFileDialog1.ShowDialog()
+            saveEEFileDialog1.Filter = "Text Files (*.txt)|*.txt"
+            saveEEFileDialog1.DefaultExt = ".txt"
+            saveEEFileDialog1.InitialDirectory = StudyPath
+            saveEEFileDialog1.FileName = "SUR_EE_" & SURid & ".txt"
+            result = saveEEFileDialog1.ShowDialog()
             If result <> DialogResult.OK Then
                 Exit Sub
             End If
-            filePath = openEEFileDialog1.FileName
+            filePath = saveEEFileDialog1.FileName
             If filePath = "" Then Exit Sub
             ' File number 1 is also used by Open. The two header lines written next are the ones
             ' Open checks and shows.

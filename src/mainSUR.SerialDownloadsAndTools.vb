@@ -328,12 +328,12 @@ Partial Public Class mainSUR
         Dim COMfile As Integer = 1
         Dim Sout As StreamWriter
         Dim count As Integer
-        Dim cond As String
+        Dim receiver As String
         Dim nline As Integer
         Dim carray() As String
         Dim receiveac As Boolean = False
         Dim FilePath As String
-        Dim [ctype] As Boolean = False
+        Dim csvFile As Boolean = False
         Dim doneflag As Boolean
         Dim hdr As String = "Receiver,Rec#,Time,Date,Freq,Type,ID,Telemetry,Gain(4b)"
         Dim doneact As Boolean = False
@@ -360,10 +360,10 @@ Partial Public Class mainSUR
                 Exit Sub
             End If
             If FilePath.EndsWith("csv") Then
-                [ctype] = True
+                csvFile = True
             End If
             If FilePath.EndsWith("CSV") Then
-                [ctype] = True
+                csvFile = True
             End If
 
             Try
@@ -426,14 +426,14 @@ Partial Public Class mainSUR
                             If nline = 0 Then
                                 If InStr(tem, ">>") = 0 Then
                                     carray = Split(tem, ",")
-                                    cond = carray(0)
+                                    receiver = carray(0)
                                     nline = nline + 1
                                 End If
                             Else
                                 ' Lines starting with "*" are not written to the file.
                                 If Mid(tem, 1, 1) <> "*" Then
                                     'format display data into a CSV file
-                                    tem = cond & "," & tem
+                                    tem = receiver & "," & tem
                                     Sout.WriteLine(tem)
                                     nline = nline + 1
                                 End If
