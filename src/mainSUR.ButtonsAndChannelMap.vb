@@ -6,7 +6,6 @@ Partial Public Class mainSUR
 
     Private Sub SURmanagerMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'form initialisation
-        Dim index As Integer = 0
         ' The 200 ms timer drives the debug view and is enabled only by switching debug mode on.
         Timer1.Enabled = False
         Timer1.Interval = 200
